@@ -1,0 +1,12 @@
+using System.Windows.Forms;
+
+namespace nicolive2OBS_Setting
+{
+    static class Program
+    {
+        static void Main()
+        {
+            Application.Run(new Form1());
+        }
+    }
+}
