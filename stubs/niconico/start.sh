@@ -1,13 +1,14 @@
 #!/usr/bin/env bash
 # Starts the niconico stand-in (Program.cs) on 127.0.0.1:443 for the three names nicolive2OBS calls:
-# a local CA and certificate, the CA trusted (update-ca-certificates also syncs Mono's store),
+# a local CA (named anew each time: Mono's store keeps the CAs it was given before) and certificate,
+# the CA trusted (update-ca-certificates also syncs Mono's store),
 # the names in /etc/hosts, then the server, once, waiting until it answers.
 set -eu
 cd "$(dirname "$0")"
 names="secure.nicovideo.jp watch.live.nicovideo.jp live.nicovideo.jp"
 if [ ! -f certs/server.crt ]; then
   mkdir -p certs
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=niconico stand-in CA" -keyout certs/ca.key -out certs/ca.crt 2>/dev/null
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=niconico stand-in CA $(date +%s%N)" -keyout certs/ca.key -out certs/ca.crt 2>/dev/null
   openssl req -newkey rsa:2048 -nodes -subj "/CN=nicovideo.jp" -keyout certs/server.key -out certs/server.csr 2>/dev/null
   echo "subjectAltName=DNS:${names// /,DNS:}" > certs/san.cnf
   openssl x509 -req -in certs/server.csr -CA certs/ca.crt -CAkey certs/ca.key -CAcreateserial -days 3650 -extfile certs/san.cnf -out certs/server.crt 2>/dev/null
