@@ -9,7 +9,7 @@ namespace nicolive2OBS_Setting.Tests
     // and message box are answered through the X display (xdotool), as a user would.
     public class Form1Tests : IDisposable
     {
-        const string DefaultProfiles = "C:\\Users\\" + "{0}" + "\\AppData\\Roaming\\obs-studio\\basic\\profiles";
+        const string DefaultProfiles = "C:\\Users\\{0}\\AppData\\Roaming\\obs-studio\\basic\\profiles";
         readonly string folder = Path.Combine(Path.GetTempPath(), "setting-" + Guid.NewGuid().ToString("N"));
         readonly string previous = Environment.CurrentDirectory;
         Form1 form;
