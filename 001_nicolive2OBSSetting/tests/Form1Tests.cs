@@ -87,7 +87,9 @@ namespace nicolive2OBS_Setting.Tests
         public void The_path_button_picks_the_OBS_executable_in_a_file_dialog()
         {
             Open("", "", "/p", "no", "no");
-            var exe = Path.Combine(folder, "obs64.exe");
+            // Mono's dialog remembers the folder it was left in and halts on an error box when that
+            // folder is gone; the temp folder outlives this test's own.
+            var exe = Path.Combine(Path.GetTempPath(), "obs64.exe");
             File.WriteAllText(exe, "");
 
             var answer = Answer("xdotool search --sync --onlyvisible --name '^OBS Studio[^ ]' sleep 1 type --delay 20 " + exe + "; xdotool key Return");
@@ -95,6 +97,7 @@ namespace nicolive2OBS_Setting.Tests
             Done(answer);
 
             Assert.Equal(exe, form.txtobs_pass.Text);
+            File.Delete(exe);
         }
 
         [Fact]
