@@ -90,8 +90,8 @@ Module Module1
             Else 'user_sessionによるログインに失敗したなら
                 Console.WriteLine("クッキー取得失敗")
                 MsgBox("ユーザーセッションを使用したログインに失敗しました。" & vbCrLf & "メールアドレスとパスワードを使用したログインを施行します。")
-                ' The empty Catch swallows login and network errors, so execution goes on with
-                ' _rtmpurl still Nothing.
+                ' The Catch takes login, network and stream-key errors and clears _rtmpurl, so Main
+                ' stops before the profile files.
                 Try 'ログインに失敗した場合のエラーを想定
                     _cookie = NicoVideoAPI.NicoVideoAPI.Login(Mailadress, Password)
                     Dim text As String = NicoVideoAPI.NicoVideoAPI.Read(_cookie, "https://watch.live.nicovideo.jp/api/getplayerstatus?v=co1")
@@ -105,6 +105,7 @@ Module Module1
                         Call Nico_getlv(Com_ID)
                     End If
                 Catch
+                    _rtmpurl = Nothing
                 End Try
             End If
         ElseIf user_session = "" Then 'user_sessionの記載がない場合
@@ -121,6 +122,7 @@ Module Module1
                     Call Nico_getlv(Com_ID)
                 End If
             Catch
+                _rtmpurl = Nothing
             End Try
         End If
 
@@ -246,7 +248,7 @@ Module Module1
 
         Dim sPattern2 As String = "<stream>*>(?<streamkey>[^<]*)</stream>"
         ' Remove throws when the text, after line breaks are stripped, is shorter than 700
-        ' characters; in this method the exception reaches Main's empty Catch.
+        ' characters; in this method the exception reaches Main's Catch, which clears _rtmpurl.
         Dim sTarget2 As String = CStr(src).Replace(vbCr, "").Replace(vbLf, "").Replace(vbCrLf, "").Remove(0, 700)
         Console.WriteLine(sTarget2)
         Dim rReg2 As New System.Text.RegularExpressions.Regex( _
@@ -341,7 +343,9 @@ Module Module1
         Console.WriteLine()
 
         '変換する
-        Dim replaceText As String = strJsonText.Replace(jsonData("settings")("key").ToString, streamkey).Replace(jsonData("settings")("server").ToString, rtmpurl)
+        jsonData("settings")("key") = streamkey
+        jsonData("settings")("server") = rtmpurl
+        Dim replaceText As String = jsonData.ToString
         Dim replacejsonData
         ' Parsing the result first makes invalid JSON throw before the file is overwritten.
         replacejsonData = JsonConvert.DeserializeObject(replaceText)
@@ -356,7 +360,7 @@ Module Module1
     Private Sub OBS_Json_replace_recording(pass_profile, profilename, rtmpurl, streamkey)
         '録画の処置（basic.iniのパス作る→ファイル読み込み→該当行が記述されている場所探索→該当行が存在する場合は上書き）
         Dim Recording_filename As String = pass_profile & "\" & profilename & "\basic.ini"
-        ' At most 101 lines fit; a longer basic.ini throws while reading.
+        ' The array grows with each line read, so a basic.ini of any length fits.
         Dim Recording_line(100) As String
         Dim count As Integer = 0
         If File.Exists(Recording_filename) = False Then
@@ -367,6 +371,7 @@ Module Module1
 
         Dim sr As New IO.StreamReader(Recording_filename, System.Text.Encoding.UTF8)
         Do While sr.Peek() <> -1 'iniファイルの1行めは変数：Recording_line(0)に格納される
+            ReDim Preserve Recording_line(count)
             Recording_line(count) = sr.ReadLine
             count = count + 1
         Loop

@@ -129,6 +129,30 @@ Public Class Module1Tests
     End Sub
 
     <Fact>
+    Public Sub A_profile_with_an_empty_key_or_a_long_basic_ini_is_rewritten()
+        File.WriteAllText(Path.Combine(profiles, "Main", "service.json"), ServiceJson.Replace("old-key", ""))
+        Dim longIni As String = String.Concat(Enumerable.Range(1, 150).Select(Function(i) "Key" & i & "=" & i & vbLf)) & BasicIni
+        File.WriteAllText(Path.Combine(profiles, "Main", "basic.ini"), longIni)
+        Run(replaceRecording:="yes")
+
+        Dim service = Newtonsoft.Json.Linq.JObject.Parse(Profile("service.json"))
+        Assert.Equal(RtmpUrl, service("settings")("server").ToString())
+        Assert.Equal(StreamKey, service("settings")("key").ToString())
+        Assert.Equal(longIni.Replace("FFURL=rtmp://old.example/live/old-key", "FFURL=" & RtmpUrl & "/" & StreamKey), Profile("basic.ini"))
+        Assert.Equal(0, messages)
+    End Sub
+
+    <Fact>
+    Public Sub A_stream_key_that_cannot_be_read_after_a_password_login_stops_with_a_message()
+        AssertNothingChangedOrStarted(Run(usersession:="", address:=Mail, pass:=Password, community:="co1002"))
+
+        Dim output = Run(usersession:="expired", address:=Mail, pass:=Password, community:="co1002")
+        Assert.Equal(2, messages)
+        Assert.Equal(ServiceJson, Profile("service.json"))
+        Assert.DoesNotContain(" started in ", output)
+    End Sub
+
+    <Fact>
     Public Sub A_wrong_password_stops_with_a_message()
         AssertNothingChangedOrStarted(Run(usersession:="", address:=Mail, pass:="wrong"))
     End Sub
