@@ -509,11 +509,11 @@ namespace nicolive2OBS_Setting
             txtnico_password.PasswordChar = '*';
             string filePath = "./setting.txt";
             string[] setting_text_line = new string[18];
-            System.IO.StreamReader filestream = new StreamReader(filePath, Encoding.UTF8);
+            System.IO.StreamReader filestream = File.Exists(filePath) ? new StreamReader(filePath, Encoding.UTF8) : new StreamReader(Stream.Null);
             int linecount = 0;
             do
             {
-                setting_text_line[linecount] = filestream.ReadLine();
+                setting_text_line[linecount] = filestream.ReadLine() ?? "";
                 linecount = checked(linecount + 1);
             }
             while (linecount <= 15);

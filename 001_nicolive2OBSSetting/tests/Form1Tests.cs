@@ -124,6 +124,28 @@ namespace nicolive2OBS_Setting.Tests
         }
 
         [Fact]
+        public void A_first_start_without_setting_txt_opens_empty_and_apply_creates_it()
+        {
+            // Load's errors go to ThreadException; under Main's Application.Run they end the program.
+            Exception failed = null;
+            System.Threading.ThreadExceptionEventHandler record = (s, e) => failed = e.Exception;
+            System.Windows.Forms.Application.ThreadException += record;
+            form = new Form1();
+            form.Show();
+            System.Windows.Forms.Application.ThreadException -= record;
+            Assert.Null(failed);
+            Assert.Equal("", form.txtnico_address.Text);
+            Assert.False(form.chkstreaming.Checked);
+
+            form.txtnico_address.Text = "me@example.com";
+            var answer = ClickOk();
+            form.btnapply.PerformClick();
+            Done(answer);
+
+            Assert.Equal("[ADDRESS]me@example.com", File.ReadAllLines("setting.txt")[1]);
+        }
+
+        [Fact]
         public void Apply_writes_setting_txt_and_closes()
         {
             Open("me@example.com", "secret", "/home/me/profiles", "no", "no");
