@@ -70,12 +70,22 @@ Public Class Module1Tests
         Return File.ReadAllText(Path.Combine(profiles, "Main", name)).Replace(vbCrLf, vbLf).TrimStart(ChrW(&HFEFF))
     End Function
 
-    Private Sub AssertNothingChangedOrStarted(output As String)
+    Private Sub AssertNothingChangedOrStarted(output As String, Optional expectedMessages As Integer = 1)
         Assert.Equal(ServiceJson, Profile("service.json"))
         Assert.Equal(BasicIni, Profile("basic.ini"))
         Assert.DoesNotContain(" started in ", output)
-        Assert.Equal(1, messages)
+        Assert.Equal(expectedMessages, messages)
     End Sub
+
+    Private Sub AssertServiceJsonHoldsTheBroadcast()
+        Dim service = Newtonsoft.Json.Linq.JObject.Parse(Profile("service.json"))
+        Assert.Equal(RtmpUrl, service("settings")("server").ToString())
+        Assert.Equal(StreamKey, service("settings")("key").ToString())
+    End Sub
+
+    Private Shared Function WithTheBroadcast(basicIniText As String) As String
+        Return basicIniText.Replace("FFURL=rtmp://old.example/live/old-key", "FFURL=" & RtmpUrl & "/" & StreamKey)
+    End Function
 
     <Theory>
     <InlineData("no", "no", "--profile Main")>
@@ -89,9 +99,7 @@ Public Class Module1Tests
     Public Sub User_session_login_writes_the_broadcast_into_service_json_and_restarts_obs64()
         Dim output = Run()
 
-        Dim service = Newtonsoft.Json.Linq.JObject.Parse(Profile("service.json"))
-        Assert.Equal(RtmpUrl, service("settings")("server").ToString())
-        Assert.Equal(StreamKey, service("settings")("key").ToString())
+        AssertServiceJsonHoldsTheBroadcast()
         Assert.Equal(BasicIni, Profile("basic.ini"))
         Assert.Contains("obs64 started in /Program Files/obs-studio/bin/64bit with: --startstreaming --profile Main" & vbLf, output)
         Assert.Equal(0, messages)
@@ -102,7 +110,7 @@ Public Class Module1Tests
         Dim output = Run(usersession:="", address:=Mail, pass:=Password, streaming:="no", recording:="yes",
                          replaceStreaming:="no", replaceRecording:="yes")
 
-        Assert.Equal(BasicIni.Replace("FFURL=rtmp://old.example/live/old-key", "FFURL=" & RtmpUrl & "/" & StreamKey), Profile("basic.ini"))
+        Assert.Equal(WithTheBroadcast(BasicIni), Profile("basic.ini"))
         Assert.Equal(ServiceJson, Profile("service.json"))
         Assert.Contains("with: --startrecording --profile Main" & vbLf, output)
         Assert.Equal(0, messages)
@@ -122,10 +130,7 @@ Public Class Module1Tests
         Assert.Contains(StreamKey, Profile("service.json"))
 
         File.WriteAllText(Path.Combine(profiles, "Main", "service.json"), ServiceJson)
-        output = Run(usersession:="expired", address:=Mail, pass:="wrong")
-        Assert.Equal(2, messages)
-        Assert.Equal(ServiceJson, Profile("service.json"))
-        Assert.DoesNotContain(" started in ", output)
+        AssertNothingChangedOrStarted(Run(usersession:="expired", address:=Mail, pass:="wrong"), expectedMessages:=2)
     End Sub
 
     <Fact>
@@ -135,10 +140,8 @@ Public Class Module1Tests
         File.WriteAllText(Path.Combine(profiles, "Main", "basic.ini"), longIni)
         Run(replaceRecording:="yes")
 
-        Dim service = Newtonsoft.Json.Linq.JObject.Parse(Profile("service.json"))
-        Assert.Equal(RtmpUrl, service("settings")("server").ToString())
-        Assert.Equal(StreamKey, service("settings")("key").ToString())
-        Assert.Equal(longIni.Replace("FFURL=rtmp://old.example/live/old-key", "FFURL=" & RtmpUrl & "/" & StreamKey), Profile("basic.ini"))
+        AssertServiceJsonHoldsTheBroadcast()
+        Assert.Equal(WithTheBroadcast(longIni), Profile("basic.ini"))
         Assert.Equal(0, messages)
     End Sub
 
@@ -146,10 +149,7 @@ Public Class Module1Tests
     Public Sub A_stream_key_that_cannot_be_read_after_a_password_login_stops_with_a_message()
         AssertNothingChangedOrStarted(Run(usersession:="", address:=Mail, pass:=Password, community:="co1002"))
 
-        Dim output = Run(usersession:="expired", address:=Mail, pass:=Password, community:="co1002")
-        Assert.Equal(2, messages)
-        Assert.Equal(ServiceJson, Profile("service.json"))
-        Assert.DoesNotContain(" started in ", output)
+        AssertNothingChangedOrStarted(Run(usersession:="expired", address:=Mail, pass:=Password, community:="co1002"), expectedMessages:=2)
     End Sub
 
     <Fact>
