@@ -87,10 +87,11 @@ namespace nicolive2OBS_Setting.Tests
         public void The_path_button_picks_the_OBS_executable_in_a_file_dialog()
         {
             Open("", "", "/p", "no", "no");
-            // Mono's dialog remembers the folder it was left in and halts on an error box when that
-            // folder is gone; the temp folder outlives this test's own.
+            // Mono's dialog opens in the current folder, remembers it and halts on an error box when
+            // that folder is gone; the temp folder outlives this test's own.
             var exe = Path.Combine(Path.GetTempPath(), "obs64.exe");
             File.WriteAllText(exe, "");
+            Environment.CurrentDirectory = Path.GetTempPath();
 
             var answer = Answer("xdotool search --sync --onlyvisible --name '^OBS Studio[^ ]' sleep 1 type --delay 20 " + exe + "; xdotool key Return");
             form.btnsearch_obspass.PerformClick();
