@@ -1,5 +1,3 @@
-using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.ComponentModel;
 using System.Diagnostics;
@@ -10,7 +8,6 @@ using System.Windows.Forms;
 
 namespace nicolive2OBS_Setting
 {
-    [DesignerGenerated()]
     public class Form1 : Form
     {
         private string G_Stream_YN;
@@ -514,7 +511,7 @@ namespace nicolive2OBS_Setting
             do
             {
                 setting_text_line[linecount] = filestream.ReadLine() ?? "";
-                linecount = checked(linecount + 1);
+                linecount = linecount + 1;
             }
             while (linecount <= 15);
             filestream.Close();
@@ -536,7 +533,7 @@ namespace nicolive2OBS_Setting
             txtobs_pass.Text = obs_pass;
             txtobs_profile_directory.Text = obs_profile_pass;
             txtobs_profilename.Text = obs_profile;
-            if (Operators.CompareString(stream, "yes", false) == 0)
+            if (stream == "yes")
             {
                 chkstreaming.Checked = true;
             }
@@ -545,7 +542,7 @@ namespace nicolive2OBS_Setting
                 chkstreaming.Checked = false;
             }
 
-            if (Operators.CompareString(rec, "yes", false) == 0)
+            if (rec == "yes")
             {
                 chkrecording.Checked = true;
             }
@@ -554,7 +551,7 @@ namespace nicolive2OBS_Setting
                 chkrecording.Checked = false;
             }
 
-            if (Operators.CompareString(replace_stream, "yes", false) == 0)
+            if (replace_stream == "yes")
             {
                 chkreplace_streaming.Checked = true;
             }
@@ -563,7 +560,7 @@ namespace nicolive2OBS_Setting
                 chkreplace_streaming.Checked = false;
             }
 
-            if (Operators.CompareString(replace_rec, "yes", false) == 0)
+            if (replace_rec == "yes")
             {
                 chkreplace_recording.Checked = true;
             }
@@ -572,7 +569,7 @@ namespace nicolive2OBS_Setting
                 chkreplace_recording.Checked = false;
             }
 
-            if (Operators.CompareString(txtobs_profile_directory.Text, "", false) == 0)
+            if (txtobs_profile_directory.Text == "")
             {
                 string username = SystemInformation.UserName;
                 string profile_directory = "C:\\Users\\" + username + "\\AppData\\Roaming\\obs-studio\\basic\\profiles";
@@ -616,7 +613,7 @@ namespace nicolive2OBS_Setting
 
             if (dialog.ShowDialog() == DialogResult.OK)
             {
-                txtobs_pass.Text = dialog.FileName.Replace(Strings.Chr(34).ToString(), ""); ;
+                txtobs_pass.Text = dialog.FileName.Replace("\"", "");
                 Console.WriteLine(System.IO.Path.GetDirectoryName(txtobs_pass.Text));
             }
             else
@@ -706,9 +703,7 @@ namespace nicolive2OBS_Setting
             txtsetting.AppendText("[REPLACE_RECORDING]" + G_Replace_Record_YN + "");
 
             string filePath = "./setting.txt";
-            Encoding filecode;
-            filecode = Encoding.UTF8;
-            File.WriteAllText(filePath, txtsetting.Text, filecode);
+            File.WriteAllText(filePath, txtsetting.Text, Encoding.UTF8);
             MessageBox.Show("現在の設定で保存しました。アプリケーションを終了します。");
             Close();
         }
