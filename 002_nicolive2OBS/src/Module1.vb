@@ -35,8 +35,8 @@ Module Module1
         Dim Com_ID As String
         Com_ID = setting_line(4).Replace("[COMMUNITY_ID]", "")
         'ログイン情報I(配信ツールI(OBS))
-        Dim Password_OBS As String
-        Password_OBS = setting_line(7).Replace("[OBS_PASS]", "")
+        Dim Pass_OBS As String
+        Pass_OBS = setting_line(7).Replace("[OBS_PASS]", "")
         'ログイン情報II(配信ツールII(OBSのプロファイル))
         Dim Pass_profile As String 'profile.jsonが格納されているファイル名まで
         Pass_profile = setting_line(8).Replace("[OBS_PROFILE_PASS]", "")
@@ -153,7 +153,7 @@ Module Module1
             If Recording_ini = "yes" Then
                 Console.WriteLine("basic.iniを書き換える")
                 Console.WriteLine()
-                Call OBS_Json_replace_recording(Pass_profile, profilename, _rtmpurl, _streamkey)
+                Call OBS_Ini_replace_recording(Pass_profile, profilename, _rtmpurl, _streamkey)
             End If
 
             ' Check_trigger is cleared again when a profile file is missing; service.json may
@@ -166,7 +166,7 @@ Module Module1
             'OBS再起動
             Console.WriteLine("OBSの再起動を始める")
             Console.WriteLine()
-            Call OBS_restart(Password_OBS, obs_argument)
+            Call OBS_restart(Pass_OBS, obs_argument)
         End If
 
     End Sub
@@ -357,7 +357,7 @@ Module Module1
         System.IO.File.WriteAllText(jsonFilePath, writeJson.ToString)
     End Sub
 
-    Private Sub OBS_Json_replace_recording(pass_profile, profilename, rtmpurl, streamkey)
+    Private Sub OBS_Ini_replace_recording(pass_profile, profilename, rtmpurl, streamkey)
         '録画の処置（basic.iniのパス作る→ファイル読み込み→該当行が記述されている場所探索→該当行が存在する場合は上書き）
         Dim Recording_filename As String = pass_profile & "\" & profilename & "\basic.ini"
         ' The array grows with each line read, so a basic.ini of any length fits.
