@@ -75,8 +75,6 @@ Module Module1
         'lvを取得、Rtmpurl、streamkeyを取得
         If user_session <> "" Then 'user_sessionが記入されているならば
             Dim wc As New System.Net.WebClient()
-            Dim enc As System.Text.Encoding
-            enc = System.Text.Encoding.UTF8
             wc.Headers.Add("Cookie", "user_session=" & user_session)
 
             'Webリソースを取得する。UTF-8の文字が受け取れる。
@@ -84,7 +82,7 @@ Module Module1
                 wc.DownloadData("https://watch.live.nicovideo.jp/api/getplayerstatus?v=co1")
             ' Login only counts as failed when the reply contains the notlogin code; any other
             ' reply is taken as logged in.
-            If enc.GetString(values).IndexOf("<code>notlogin</code>") < 0 Then 'ログインに成功したなら
+            If Encoding.UTF8.GetString(values).IndexOf("<code>notlogin</code>") < 0 Then 'ログインに成功したなら
                 Console.WriteLine("クッキー取得成功")
                 Call Nico_getlv_usersession(Com_ID, user_session)
             Else 'user_sessionによるログインに失敗したなら
@@ -190,8 +188,8 @@ Module Module1
             ' Each id match fetches its own stream key, so with several ids the values from the
             ' last one remain.
             For Each rMatch In rMatches
-                Console.WriteLine("放送lv：" + String.Format("{0}", rMatch.Groups("text").Value.Trim()))
-                Call Nico_getstreamkey(String.Format("{0}", rMatch.Groups("text").Value.Trim()))
+                Console.WriteLine("放送lv：" + rMatch.Groups("text").Value.Trim())
+                Call Nico_getstreamkey(rMatch.Groups("text").Value.Trim())
             Next
 
         End If
@@ -204,8 +202,6 @@ Module Module1
     Private Sub Nico_getlv_usersession(coid As String, usersession As String)
         If coid.IndexOf("co") >= 0 Then
             Dim wc As New System.Net.WebClient()
-            Dim enc As System.Text.Encoding
-            enc = System.Text.Encoding.UTF8
             Console.WriteLine("lv番号取得を試みます : " + coid)
 
             wc.Headers.Add("Cookie", "user_session=" & usersession) 'user_sessionというクッキーを設定
@@ -213,15 +209,15 @@ Module Module1
                 wc.DownloadData("https://watch.live.nicovideo.jp/api/getplayerstatus?v=" + coid)
 
             Dim sPattern As String = "<id>*>(?<text>[^<]*)</id>"
-            Dim sTarget As String = enc.GetString(values)
+            Dim sTarget As String = Encoding.UTF8.GetString(values)
             Dim rReg As New System.Text.RegularExpressions.Regex( _
                        sPattern, _
                        System.Text.RegularExpressions.RegexOptions.IgnoreCase)
             Dim rMatches As System.Text.RegularExpressions.MatchCollection = rReg.Matches(sTarget)
             Dim rMatch As System.Text.RegularExpressions.Match
             For Each rMatch In rMatches
-                Console.WriteLine("放送lv：" + String.Format("{0}", rMatch.Groups("text").Value.Trim()))
-                Call Nico_getstreamkey_usersession(String.Format("{0}", rMatch.Groups("text").Value.Trim()), usersession)
+                Console.WriteLine("放送lv：" + rMatch.Groups("text").Value.Trim())
+                Call Nico_getstreamkey_usersession(rMatch.Groups("text").Value.Trim(), usersession)
             Next
         End If
     End Sub
@@ -231,7 +227,6 @@ Module Module1
         Console.WriteLine("")
         Dim html1 As String = NicoVideoAPI.NicoVideoAPI.Read(_cookie, "https://live.nicovideo.jp/api/getpublishstatus?v=" + lvxx)
 
-        Dim src As String = html1
         Dim sPattern As String = "<url>*>(?<rtmpurl>[^<]*)</url>"
         Dim sTarget As String = html1
         Console.WriteLine(sTarget)
@@ -242,14 +237,14 @@ Module Module1
         Dim rMatch As System.Text.RegularExpressions.Match
         ' _rtmpurl is overwritten on every match, so the last url element wins.
         For Each rMatch In rMatches
-            Console.WriteLine("rtmpurl：" + String.Format("{0}", rMatch.Groups("rtmpurl").Value.Trim()))
-            _rtmpurl = String.Format("{0}", rMatch.Groups("rtmpurl").Value.Trim())
+            Console.WriteLine("rtmpurl：" + rMatch.Groups("rtmpurl").Value.Trim())
+            _rtmpurl = rMatch.Groups("rtmpurl").Value.Trim()
         Next
 
         Dim sPattern2 As String = "<stream>*>(?<streamkey>[^<]*)</stream>"
         ' Remove throws when the text, after line breaks are stripped, is shorter than 700
         ' characters; in this method the exception reaches Main's Catch, which clears _rtmpurl.
-        Dim sTarget2 As String = CStr(src).Replace(vbCr, "").Replace(vbLf, "").Replace(vbCrLf, "").Remove(0, 700)
+        Dim sTarget2 As String = html1.Replace(vbCr, "").Replace(vbLf, "").Replace(vbCrLf, "").Remove(0, 700)
         Console.WriteLine(sTarget2)
         Dim rReg2 As New System.Text.RegularExpressions.Regex( _
                    sPattern2, _
@@ -257,8 +252,8 @@ Module Module1
         Dim rMatches2 As System.Text.RegularExpressions.MatchCollection = rReg2.Matches(sTarget2)
         Dim rMatch2 As System.Text.RegularExpressions.Match
         For Each rMatch2 In rMatches2
-            Console.WriteLine("streamkey：" + String.Format("{0}", rMatch2.Groups("streamkey").Value.Trim()))
-            _streamkey = String.Format("{0}", rMatch2.Groups("streamkey").Value.Trim())
+            Console.WriteLine("streamkey：" + rMatch2.Groups("streamkey").Value.Trim())
+            _streamkey = rMatch2.Groups("streamkey").Value.Trim()
         Next
     End Sub
 
@@ -269,15 +264,12 @@ Module Module1
     Private Sub Nico_getstreamkey_usersession(lvxx As String, usersession As String)
         Try
             Dim wc As New System.Net.WebClient()
-            Dim enc As System.Text.Encoding
-            enc = System.Text.Encoding.UTF8
             Console.WriteLine("")
             wc.Headers.Add("Cookie", "user_session=" & usersession) 'user_sessionというクッキーを設定
             Dim values As Byte() =
                 wc.DownloadData("https://live.nicovideo.jp/api/getpublishstatus?v=" + lvxx)
 
-            Dim stream_response As String = enc.GetString(values)
-            Dim src As String = stream_response
+            Dim stream_response As String = Encoding.UTF8.GetString(values)
             Dim sPattern As String = "<url>*>(?<rtmpurl>[^<]*)</url>"
             Dim sTarget As String = stream_response
             Console.WriteLine(sTarget)
@@ -287,14 +279,14 @@ Module Module1
             Dim rMatches As System.Text.RegularExpressions.MatchCollection = rReg.Matches(sTarget)
             Dim rMatch As System.Text.RegularExpressions.Match
             For Each rMatch In rMatches
-                Console.WriteLine("rtmpurl：" + String.Format("{0}", rMatch.Groups("rtmpurl").Value.Trim()))
-                _rtmpurl = String.Format("{0}", rMatch.Groups("rtmpurl").Value.Trim())
+                Console.WriteLine("rtmpurl：" + rMatch.Groups("rtmpurl").Value.Trim())
+                _rtmpurl = rMatch.Groups("rtmpurl").Value.Trim()
             Next
 
             Dim sPattern2 As String = "<stream>*>(?<streamkey>[^<]*)</stream>"
             ' A reply shorter than 700 characters after line breaks are stripped makes Remove
             ' throw, and the Catch below turns that into a stop.
-            Dim sTarget2 As String = CStr(src).Replace(vbCr, "").Replace(vbLf, "").Replace(vbCrLf, "").Remove(0, 700)
+            Dim sTarget2 As String = stream_response.Replace(vbCr, "").Replace(vbLf, "").Replace(vbCrLf, "").Remove(0, 700)
             Console.WriteLine(sTarget2)
             Dim rReg2 As New System.Text.RegularExpressions.Regex( _
                        sPattern2, _
@@ -302,8 +294,8 @@ Module Module1
             Dim rMatches2 As System.Text.RegularExpressions.MatchCollection = rReg2.Matches(sTarget2)
             Dim rMatch2 As System.Text.RegularExpressions.Match
             For Each rMatch2 In rMatches2
-                Console.WriteLine("streamkey：" + String.Format("{0}", rMatch2.Groups("streamkey").Value.Trim()))
-                _streamkey = String.Format("{0}", rMatch2.Groups("streamkey").Value.Trim())
+                Console.WriteLine("streamkey：" + rMatch2.Groups("streamkey").Value.Trim())
+                _streamkey = rMatch2.Groups("streamkey").Value.Trim()
             Next
         Catch ex As Exception
             MsgBox("放送を検知できませんでした。")
