@@ -127,7 +127,7 @@ Public Class Module1Tests
         Dim output = Run(usersession:="expired", address:=Mail, pass:=Password)
         Assert.Equal(1, messages)
         Assert.Contains("obs64 started in", output)
-        Assert.Contains(StreamKey, Profile("service.json"))
+        AssertServiceJsonHoldsTheBroadcast()
 
         File.WriteAllText(Path.Combine(profiles, "Main", "service.json"), ServiceJson)
         AssertNothingChangedOrStarted(Run(usersession:="expired", address:=Mail, pass:="wrong"), expectedMessages:=2)
